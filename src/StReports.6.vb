@@ -64,7 +64,7 @@ Partial Public Class StReports
             objDB.sqlExecute("insert into DummyMinMaxTran " & tmpSQLArgument, objCnn)
 
             tmpSQLArgument = "select aa.SaleDate,aa.CloseComputerID AS ComputerID,t.RegistrationNumber,MinID AS ReceiptID,MinMonth AS ReceiptMonth,MinYear AS ReceiptYear,MaxID AS MaxReceiptID,MaxMonth AS MaxReceiptMonth,MaxYear AS MaxReceiptYear,DocumentTypeHeader,SUM(a.TransactionVatable) AS TransactionVatable,SUM(Round(a.TransactionVAT,2)) AS TransactionVAT" & _
-                                 " from ordertransaction" & strTransactionTable & " a, PickTransactionDetail aa , DummyMinMaxTran e, ComputerName t left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND a.CloseComputerID=dt.ComputerID " & _
+                                 " from (ordertransaction" & strTransactionTable & " a, PickTransactionDetail aa , DummyMinMaxTran e, ComputerName t) left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND a.CloseComputerID=dt.ComputerID " & _
                                  " where a.TransactionID=aa.TransactionID AND a.ComputerID=aa.ComputerID AND aa.CloseComputerID=t.ComputerID AND aa.SaleDate=e.SaleDate AND aa.CloseComputerID=e.ComputerID AND a.TransactionStatusID=2 AND aa.ReceiptID > 0 AND aa.DocType=8 AND dt.LangID=" & LangID.ToString & strSubArgument & _
                                  " group by aa.SaleDate,aa.CloseComputerID,t.RegistrationNumber" & _
                                  " Order By aa.SaleDate,aa.CloseComputerID"
@@ -78,7 +78,7 @@ Partial Public Class StReports
             objDB.sqlExecute("insert into DummyMinMaxTran " & tmpSQLArgument, objCnn)
 
             tmpSQLArgument = "select aa.SaleDate,MinID AS ReceiptID,MinMonth AS ReceiptMonth,MinYear AS ReceiptYear,MaxID AS MaxReceiptID,MaxMonth AS MaxReceiptMonth,MaxYear AS MaxReceiptYear,DocumentTypeHeader,SUM(a.TransactionVatable) AS TransactionVatable,SUM(Round(a.TransactionVAT,2)) AS TransactionVAT,'' AS RegistrationNumber" & _
-                             " from ordertransaction" & strTransactionTable & " a , PickTransactionDetail aa, DummyMinMaxTran e left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND aa.CloseComputerID=dt.ComputerID " & _
+                             " from (ordertransaction" & strTransactionTable & " a , PickTransactionDetail aa, DummyMinMaxTran e) left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND aa.CloseComputerID=dt.ComputerID " & _
                              " where a.TransactionID=aa.TransactionID AND a.ComputerID=aa.ComputerID AND aa.SaleDate=e.SaleDate AND a.TransactionStatusID=2 AND aa.ReceiptID > 0 AND aa.DocType=8 AND dt.LangID=" & LangID.ToString & strSubArgument & _
                              " group by aa.SaleDate" & _
                              " Order By aa.SaleDate"
