@@ -19,7 +19,7 @@ Partial Public Class StReports
         Dim AddRow = Sub(BGColor As String, Label As String, Amounts() As Object)
                          ct.Append("<tr bgColor=""" & BGColor & """><td align=""left"" class=""smallText"">" & Label & "</td>")
                          For Each Amount As Object In Amounts
-                             ct.Append("<td align=""right"" class=""smallText"">" & Format(Amount, "##,##0.00") & "</td>")
+                             ct.Append("<td align=""right"" class=""smallText"">" & If(Amount Is Nothing, "", Format(Amount, "##,##0.00")) & "</td>")
                          Next
                          ct.Append("</tr>")
                      End Sub
@@ -38,7 +38,8 @@ Partial Public Class StReports
         AddRow(GrayBGColor, "Total", New Object() {TotalPay, TotalPayDiscount, TotalPayVAT})
         SummaryTotal = TotalPay
 
-        ' The credit money query left-joins PayType, so a pay type may have no name.
+        ' The credit money query left-joins PayType, so a pay type may have no name. Credit money
+        ' has no pay-type discount: its cell stays empty.
         If PayByCreditMoney.Rows.Count > 0 Then
             AddHeader("Credit Money Received")
             TotalPay = 0
@@ -50,12 +51,12 @@ Partial Public Class StReports
                     Else
                         PayTypeName = EncodeReportText(.Item("PayTypeName"))
                     End If
-                    AddRow("white", PayTypeName, New Object() {.Item("TotalPay"), 0, .Item("TotalVAT")})
+                    AddRow("white", PayTypeName, New Object() {.Item("TotalPay"), Nothing, .Item("TotalVAT")})
                     TotalPay = TotalPay + .Item("TotalPay")
                     TotalPayVAT = TotalPayVAT + .Item("TotalVAT")
                 End With
             Next
-            AddRow(GrayBGColor, "Total", New Object() {TotalPay, 0, TotalPayVAT})
+            AddRow(GrayBGColor, "Total", New Object() {TotalPay, Nothing, TotalPayVAT})
         End If
 
         If DisplayDiscount Then
