@@ -74,11 +74,16 @@ Public Class StReportsTests
     Public Sub DetailsShowABlockPerReceiptAndOneBillAlone()
         Using Db As New TestDatabase("UPDATE OrderTransaction SET ServiceCharge=5, ServiceChargeVAT=0.35 WHERE TransactionID=4",
                                      "UPDATE PayDetail SET CreditCardNo='4111', ExpireMonth=12, ExpireYear=2028, BankName=1, CreditCardType=1 WHERE TransactionID=4 AND PayDetailID=2",
-                                     "INSERT INTO BankName VALUES (1, 'KBank')", "INSERT INTO CreditCardType VALUES (1, 'Visa')")
+                                     "INSERT INTO BankName VALUES (1, 'KBank')", "INSERT INTO CreditCardType VALUES (1, 'Visa')",
+                                     "UPDATE OrderTransaction SET MemberPriceGroupID=1 WHERE TransactionID=2", "INSERT INTO PromotionPriceGroup VALUES (1, 'Member 10%'), (2, 'Gift')",
+                                     "INSERT INTO VoucherDetail VALUES (1, 5, 'GV')", "INSERT INTO PayByVoucher VALUES (2, 1, 1, 42, 2)",
+                                     "INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeHeader) VALUES (11, 1, 1, 1, 'TX')",
+                                     "INSERT INTO OrderTransactionFullTaxInvoice (TransactionID, ComputerID, ReceiptID, ReceiptMonth, ReceiptYear) VALUES (1, 1, 5, 12, 2026)")
             Dim Rows As List(Of String) = Sales(Db, 0, ExpandReceipt:=True)
-            Assert.Equal({"RC2612/000001 : 01/12/2026 10:40:00", "1) F01 Rice 50.00 2.0 100.00 0.00 100.00 V", "2) D01 Tea 20.00 1.0 20.00 0.00 20.00 V",
+            Assert.Equal({"RC2612/000001 (TX2612/000005) : 01/12/2026 10:40:00", "1) F01 Rice 50.00 2.0 100.00 0.00 100.00 V", "2) D01 Tea 20.00 1.0 20.00 0.00 20.00 V",
                           "Summary 3.00 120.00 0.00 120.00", "Grand Total 120.00", "Vatable 120.00 V", "VAT 7.85", "Paid By: Cash 120.00", "Received By Ann Lee"}, Rows.Take(9))
-            Assert.Contains("RC2612/000002 : 01/12/2026 12:55:00 Member's Name: May Tan", Rows)
+            Dim Second As Integer = Rows.IndexOf("RC2612/000002 : 01/12/2026 12:55:00 Member's Name: May Tan")
+            Assert.Equal({"Paid By: Credit Card 70.00", "Promotion Info: Member 10% (May Tan) Gift (Voucher GV/000042)"}, Rows.Skip(Second + 6).Take(2))
             Assert.Contains("Received By Ann Lee : Voided By Bob Kim", Rows)
             Assert.Contains("class=""smallRedText"">RC2612/000003", Html)
             Dim Last As Integer = Rows.IndexOf("RC2612/000004 : 02/12/2026 18:20:00")
