@@ -137,7 +137,7 @@ Public Class StReportsTests
                                        "INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeHeader) VALUES (8, 1, 2, 1, 'RB')",
                                        "INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, CloseComputerID, SaleDate, ReceiptID, ReceiptMonth, ReceiptYear, TransactionVATable, TransactionVAT) VALUES (1, 2, 1, 2, '2026-12-01', 7, 12, 2026, 30, 1.96)",
                                        "INSERT INTO PickTransactionDetail (TransactionID, ComputerID, CloseComputerID, SaleDate, ReceiptID, ReceiptMonth, ReceiptYear) VALUES (1, 2, 2, '2026-12-01', 7, 12, 2026)"}
-                TestDatabase.Execute(Db.Connection, Sql)
+                Db.Util.sqlExecute(Sql, Db.Connection)
             Next
             Assert.Equal({"2026-12-01 REG-0001 1 2 RC 190.00 12.43", "2026-12-01 REG-0002 7 7 RB 30.00 1.96", "2026-12-02 REG-0001 3 4 RC 60.00 3.93"}, VATRows(Db))
         End Using

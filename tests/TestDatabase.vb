@@ -9,28 +9,23 @@ Public Class TestDatabase
     Implements IDisposable
 
     Public ReadOnly Connection As OdbcConnection
+    Public ReadOnly Util As New POSMySQL.POSControl.CDBUtil
     Private ReadOnly Name As String = "sr_test_" & Guid.NewGuid().ToString("N").Substring(0, 12)
 
     Public Sub New(ParamArray TestRows() As String)
         Dim Builder As New OdbcConnectionStringBuilder(If(Environment.GetEnvironmentVariable("SALEREPORT_ODBC"), "Driver={MariaDB Unicode};Server=localhost;Database=salereport;Uid=salereport;Pwd=salereport;"))
         Using Server As New OdbcConnection(Builder.ConnectionString)
             Server.Open()
-            Execute(Server, "CREATE DATABASE " & Name)
+            Util.sqlExecute("CREATE DATABASE " & Name, Server)
         End Using
         Builder("Database") = Name
         Connection = New OdbcConnection(Builder.ConnectionString)
         Connection.Open()
         For Each Script As String In {File.ReadAllText("schema.sql"), File.ReadAllText("data.sql"), String.Join(";" & vbLf, TestRows)}
             For Each Statement As String In Regex.Split(Script, ";\s*$", RegexOptions.Multiline)
-                If Statement.Trim() <> "" Then Execute(Connection, Statement)
+                If Statement.Trim() <> "" Then Util.sqlExecute(Statement, Connection)
             Next
         Next
-    End Sub
-
-    Public Shared Sub Execute(ByVal Cnn As OdbcConnection, ByVal Sql As String)
-        Using Command As New OdbcCommand(Sql, Cnn)
-            Command.ExecuteNonQuery()
-        End Using
     End Sub
 
     ''' <summary>The report's table rows as text, cell by cell, e.g. "Summary 3 260.00".</summary>
@@ -39,7 +34,7 @@ Public Class TestDatabase
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Execute(Connection, "DROP DATABASE " & Name)
+        Util.sqlExecute("DROP DATABASE " & Name, Connection)
         Connection.Dispose()
     End Sub
 End Class

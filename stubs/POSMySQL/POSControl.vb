@@ -3,12 +3,8 @@
 Namespace POSControl
 
     Public Class CDBUtil
-        Public Function List(ByVal strSQL As String, ByVal objCnn As OdbcConnection) As DataTable
-            Return List(strSQL, objCnn, New Object() {})
-        End Function
-
-        ' Fills a table from a statement whose values are bound in the order of its ? markers.
-        Friend Function List(ByVal strSQL As String, ByVal objCnn As OdbcConnection, ByVal ParamArray Values() As Object) As DataTable
+        ' Fills a table from a statement whose values, if any, are bound in the order of its ? markers.
+        Public Function List(ByVal strSQL As String, ByVal objCnn As OdbcConnection, ByVal ParamArray Values() As Object) As DataTable
             Dim dtResult As New DataTable
             Using objCmd As New OdbcCommand(strSQL, objCnn), objAdapter As New OdbcDataAdapter(objCmd)
                 For Each Value As Object In Values
