@@ -12,7 +12,7 @@ Partial Public Class StReports
     ''' adjacent, with rows of one order together. Otherwise a receipt is split into several blocks.
     ''' Rows are repeated per payment, so one order line can appear more than once.
     ''' </summary>
-    Public Function SaleReportDetails(ByVal LangID As Integer, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal ShopID As Integer, ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal dtTable As DataTable, ByVal PayByCreditMoney As DataTable, ByVal DisplaySummary As Boolean, ByVal objCnn As Odbc.OdbcConnection) As String
+    Public Function SaleReportDetails(ByVal LangID As Integer, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal ShopID As Integer, ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal dtTable As DataTable, ByVal PayByCreditMoney As DataTable, ByVal DisplaySummary As Boolean, ByVal objCnn As Odbc.OdbcConnection, Optional ByVal OutletName As String = "") As String
         Dim DocHeader As String
         Dim BGColorDT As String
         Dim PayDetailID, ComputerID, TransactionID As String
@@ -125,11 +125,13 @@ Partial Public Class StReports
                 DocHeader = dtt2.Rows(0).Item("DocumentTypeHeader")
             End If
         End If
-        ' Header for DocType 35 receipts. It stays empty when this document type has no row.
-        Dim dt4 As DataTable = objCat.GetDocType(1, 0, 35, 1, objCnn)
+        ' Header for DocType 35 receipts. It stays empty when this document type has no row or header.
+        Dim dt4 As DataTable = objCat.GetDocType(1, 0, 35, LangID, objCnn)
         Dim StrOtherReceipt As String = ""
         If dt4.Rows.Count > 0 Then
-            StrOtherReceipt = dt4.Rows(0).Item("DocumentTypeHeader")
+            If Not IsDBNull(dt4.Rows(0).Item("DocumentTypeHeader")) Then
+                StrOtherReceipt = dt4.Rows(0).Item("DocumentTypeHeader")
+            End If
         End If
         ' Shop IDs of zero or below fall back to shop 1.
         If Not IsNumeric(ShopID) Or ShopID <= 0 Then
@@ -207,10 +209,8 @@ Partial Public Class StReports
                             End If
                             ct.Append("<td align=""center"" class=""" & ClassDT & """>" & VatType & "</td></tr>")
 
-                            ' Gated on the class that was set last. It is "smallText" only when
-                            ' the last row seen belongs to a status 2 transaction and was either a
-                            ' non-voided order line or a payment line.
-                            If ClassDT = "smallText" Then
+                            ' Only a status 2 receipt adds its service charge to the totals.
+                            If dtTable.Rows(count - 1).Item("TransactionStatusID") = 2 Then
                                 ' With no transaction VAT, the whole charge and its VAT go into
                                 ' the grand total only, and not into the before-VAT or VAT totals.
                                 If dtTable.Rows(count - 1).Item("TransactionVAT") = 0 Then
@@ -385,7 +385,7 @@ Partial Public Class StReports
                     End If
 
                     If receiptDocHeader <> "" Then
-                        dtNew2 = objDB.List("select * from ordertransactionfulltaxinvoice a where a.TransactionID=" & dtTable.Rows(count).Item("TransactionID").ToString & " AND a.ComputerID=" & dtTable.Rows(count).Item("ComputerID").ToString, objCnn)
+                        dtNew2 = objDB.List("select * from ordertransactionfulltaxinvoice" & OutletName & " a where a.TransactionID=" & dtTable.Rows(count).Item("TransactionID").ToString & " AND a.ComputerID=" & dtTable.Rows(count).Item("ComputerID").ToString, objCnn)
                         If dtNew2.Rows.Count > 0 Then
                             DocHeaderTaxInvoice = " (" & FormatDocNumber.GetReceiptHeader(receiptDocHeader, dtNew2.Rows(0).Item("ReceiptYear"), dtNew2.Rows(0).Item("ReceiptMonth"), dtNew2.Rows(0).Item("ReceiptID")) & ") "
                         Else
@@ -759,11 +759,9 @@ Partial Public Class StReports
                     ct.Append("<td align=""right"" class=""" & ClassDT & """>" & Format(dtTable.Rows(count - 1).Item("ServiceCharge"), "##,##0.00") & "</td>")
                 End If
                 ct.Append("<td align=""center"" class=""" & ClassDT & """>" & VatType & "</td></tr>")
-                ct.Append("<td></td></tr>") '<td></td></tr>
 
 
-                ' The same service charge split as in the loop, gated here directly on the
-                ' transaction status.
+                ' The same service charge split as in the loop.
                 If dtTable.Rows(count - 1).Item("TransactionStatusID") = 2 Then
                     If dtTable.Rows(count - 1).Item("TransactionVAT") = 0 Then
                         GrandTotalTransactionAmount = GrandTotalTransactionAmount + (dtTable.Rows(count - 1).Item("ServiceCharge") + dtTable.Rows(count - 1).Item("ServiceChargeVAT"))

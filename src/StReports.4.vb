@@ -7,7 +7,7 @@ Partial Public Class StReports
     Public Function SaleReportByProduct(ByRef ResultString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByVal ShowSummary As Boolean, _
                                         ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal ShopID As Integer, ByVal ViewOption As Integer, _
                                         ByVal StartDate As String, ByVal EndDate As String, ByVal dtTable As DataTable, ByVal PaymentResult As DataTable, _
-                                        ByVal PayByCreditMoney As DataTable, ByVal objCnn As OdbcConnection) As String
+                                        ByVal PayByCreditMoney As DataTable, ByVal objCnn As OdbcConnection, Optional ByVal OutletName As String = "") As String
         Dim BGColor As String = "white"
         Dim GrandPackage As Double = 0
         Dim TotalPackage As Double = 0
@@ -65,7 +65,7 @@ Partial Public Class StReports
         Dim dblSubTotalbfVAT As Double = 0
         Dim dblTotalRetail As Double = 0
 
-        Dim TotalAmount As Integer = 0
+        Dim TotalAmount As Double = 0
         Dim r As Integer
 
         For r = 0 To dtTable.Rows.Count - 1
@@ -182,7 +182,7 @@ Partial Public Class StReports
                     dblProductRetailPrice = dtTable.Rows(r).Item("TotalRetailPrice") + dtTable.Rows(r).Item("ProductExcludeVAT")
                 End If
 
-                dblServiceCharge = dblProductRetailPrice / dblAmount
+                If dblAmount <> 0 Then dblServiceCharge = dblProductRetailPrice / dblAmount Else dblServiceCharge = 0
                 strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(dblServiceCharge, "##,##0.00") & "</td>")
                 If dblAmount > 0 Then
                     strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(dblAmount, "##,##0.0") & "</td>")
@@ -221,8 +221,8 @@ Partial Public Class StReports
                 dblTotalDisc = 0
             End If
 
+            dblMemberDiscount = 0
             If dtTable.Rows(r).Item("TransactionStatusID") = 2 Then
-                dblMemberDiscount = 0
                 If Not IsDBNull(dtTable.Rows(r).Item("MemberDiscount")) Then
                     dblMemberDiscount += dtTable.Rows(r).Item("MemberDiscount")
                     dblTotalDiscAmount(2) += dtTable.Rows(r).Item("MemberDiscount")
@@ -374,7 +374,7 @@ Partial Public Class StReports
             End If
 
             Dim dt1 As DataTable = objDB.List("select SUM(IF(a.TransactionVAT = 0,a.ServiceCharge+a.ServiceChargeVAT,a.ServiceCharge)) AS ServiceCharge, SUM(IF(a.TransactionVAT=0,0,a.ServiceChargeVAT)) AS ServiceChargeVAT " & _
-                                              "from  ordertransaction a, PickTransactionDetail aa WHERE a.TransactionID=aa.TransactionID AND a.ComputerID=aa.ComputerID AND a.TransactionStatusID=2 AND a.ReceiptID > 0 AND a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & sShopBound, objCnn)
+                                              "from  ordertransaction" & OutletName & " a, PickTransactionDetail aa WHERE a.TransactionID=aa.TransactionID AND a.ComputerID=aa.ComputerID AND a.TransactionStatusID=2 AND a.ReceiptID > 0 AND a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & sShopBound, objCnn)
             If Not IsDBNull(dt1.Rows(0).Item("ServiceCharge")) Then
                 GrandTotal2 = dt1.Rows(0).Item("ServiceCharge") + dt1.Rows(0).Item("ServiceChargeVAT")
                 dblServiceChargeVAT = dt1.Rows(0).Item("ServiceChargeVAT")

@@ -10,7 +10,7 @@ Partial Public Class StReports
         End Try
     End Function
 
-    Public Function GetSalePayType(ByVal ShopID As String, ByVal StartDate As String, ByVal EndDate As String, ByVal objCnn As Odbc.OdbcConnection) As DataTable
+    Public Function GetSalePayType(ByVal ShopID As String, ByVal StartDate As String, ByVal EndDate As String, ByVal objCnn As Odbc.OdbcConnection, Optional ByVal OutletName As String = "") As DataTable
         Dim strSQL As String, strSubSQL As String = ""
         If ShopID <> "" And StartDate <> "" And EndDate <> "" Then
             strSubSQL = " AND (a.SaleDate >= " & StartDate & " and a.SaleDate < " & EndDate & ") AND a.ShopID IN (" & ShopID & ")"
@@ -18,7 +18,7 @@ Partial Public Class StReports
             strSubSQL = " AND 0=1"
         End If
         strSQL = "select count(*),PayTypeID,c.PayType AS PayTypeName,c.PrepaidDiscountPercent,c.IsVAT,c.IsSale,c.IsOtherReceipt " & _
-                 "from OrderTransaction a, PayDetail b, PayType c, picktransactiondetail aa " & _
+                 "from OrderTransaction" & OutletName & " a, PayDetail" & OutletName & " b, PayType c, picktransactiondetail aa " & _
                  "where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.PayTypeID=c.TypeID AND " & _
                  "a.TransactionID=aa.TransactionID AND a.ComputerID=aa.ComputerID AND TransactionStatusID=2 AND a.ReceiptID>0 " & strSubSQL & " group by PayTypeID,c.PayType,c.IsVAT,c.IsSale,c.IsOtherReceipt order by PayTypeID"
         GetSalePayType = objDB.List(strSQL, objCnn)

@@ -72,7 +72,9 @@ Public Class StReportsTests
 
     <Fact>
     Public Sub DetailsShowABlockPerReceiptAndOneBillAlone()
-        Using Db As New TestDatabase("UPDATE OrderTransaction SET ServiceCharge=5, ServiceChargeVAT=0.35 WHERE TransactionID=4",
+        Using Db As New TestDatabase("UPDATE OrderTransaction SET ServiceCharge=5, ServiceChargeVAT=0.35 WHERE TransactionID IN (1, 4)",
+                                     "INSERT INTO OrderDetail (TransactionID, ComputerID, OrderDetailID, ProductID, Amount, Price, RetailPrice, OrderStatusID) VALUES (1, 1, 3, 1, 1, 50, 50, 3)",
+                                     "INSERT INTO OrderDiscountDetail (TransactionID, ComputerID, OrderDetailID) VALUES (1, 1, 3)",
                                      "UPDATE PayDetail SET CreditCardNo='4111', ExpireMonth=12, ExpireYear=2028, BankName=1, CreditCardType=1 WHERE TransactionID=4 AND PayDetailID=2",
                                      "INSERT INTO BankName VALUES (1, 'KBank')", "INSERT INTO CreditCardType VALUES (1, 'Visa')",
                                      "UPDATE OrderTransaction SET MemberPriceGroupID=1 WHERE TransactionID=2", "INSERT INTO PromotionPriceGroup VALUES (1, 'Member 10%'), (2, 'Gift')",
@@ -81,7 +83,8 @@ Public Class StReportsTests
                                      "INSERT INTO OrderTransactionFullTaxInvoice (TransactionID, ComputerID, ReceiptID, ReceiptMonth, ReceiptYear) VALUES (1, 1, 5, 12, 2026)")
             Dim Rows As List(Of String) = Sales(Db, 0, ExpandReceipt:=True)
             Assert.Equal({"RC2612/000001 (TX2612/000005) : 01/12/2026 10:40:00", "1) F01 Rice 50.00 2.0 100.00 0.00 100.00 V", "2) D01 Tea 20.00 1.0 20.00 0.00 20.00 V",
-                          "Summary 3.00 120.00 0.00 120.00", "Grand Total 120.00", "Vatable 120.00 V", "VAT 7.85", "Paid By: Cash 120.00", "Received By Ann Lee"}, Rows.Take(9))
+                          "3) F01 Rice (Voided) 50.00 1.0 50.00 0.00 0.00 V", "Summary 4.00 170.00 0.00 120.00", "Service Charge 5.35 V", "Grand Total 125.35", "Vatable 120.00 V", "VAT 7.85",
+                          "Paid By: Cash 120.00", "Received By Ann Lee"}, Rows.Take(11))
             Dim Second As Integer = Rows.IndexOf("RC2612/000002 : 01/12/2026 12:55:00 Member's Name: May Tan")
             Assert.Equal({"Paid By: Credit Card 70.00", "Promotion Info: Member 10% (May Tan) Gift (Voucher GV/000042)"}, Rows.Skip(Second + 6).Take(2))
             Assert.Contains("Received By Ann Lee : Voided By Bob Kim", Rows)
@@ -89,7 +92,7 @@ Public Class StReportsTests
             Dim Last As Integer = Rows.IndexOf("RC2612/000004 : 02/12/2026 18:20:00")
             Assert.Equal({"1) D01 Tea 20.00 3.0 60.00 0.00 60.00 V", "Summary 3.00 60.00 0.00 60.00", "Service Charge 5.35 V", "Grand Total 65.35", "Vatable 60.00 V", "VAT 3.93",
                           "Paid By: Cash 40.00", "Paid By: Credit Card (4111 12/2028 Bank:KBank Type:Visa) 20.00", "Received By Bob Kim", "Total Summary",
-                          "Total Price Total Discount Service Charge (V) Total Sale Vatable (V) Total VAT", "260.00 10.00 5.35 255.35 250.00 16.36",
+                          "Total Price Total Discount Service Charge (V) Total Sale Vatable (V) Total VAT", "310.00 10.00 10.70 260.70 250.00 16.36",
                           "Summary by Payment Type"}, Rows.Skip(Last + 1).Take(13))
 
             Rows = Sales(Db, 0, ExpandReceipt:=True, TransactionID:=2)
@@ -159,7 +162,9 @@ Public Class StReportsTests
     ' With ImportDataToCopyTable the shop's sales are read from its copy tables (ordertransaction0001 ...).
     <Fact>
     Public Sub CopyTablesAreReadWhenDataIsImported()
-        Dim Moves As New List(Of String) From {"UPDATE Property SET ImportDataToCopyTable=1"}
+        Dim Moves As New List(Of String) From {"UPDATE Property SET ImportDataToCopyTable=1", "UPDATE OrderTransaction SET ServiceCharge=5, ServiceChargeVAT=0.35 WHERE TransactionID=4",
+                                               "INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeHeader) VALUES (11, 1, 1, 1, 'TX')",
+                                               "INSERT INTO OrderTransactionFullTaxInvoice (TransactionID, ComputerID, ReceiptID, ReceiptMonth, ReceiptYear) VALUES (1, 1, 5, 12, 2026)"}
         For Each Table As String In {"OrderTransaction", "OrderDetail", "OrderDiscountDetail", "PayDetail", "PayByCreditMoney", "OrderTransactionFullTaxInvoice"}
             Moves.Add("RENAME TABLE " & Table & " TO " & Table & "0001")
             Moves.Add("CREATE TABLE " & Table & " LIKE " & Table & "0001")
@@ -168,7 +173,11 @@ Public Class StReportsTests
             Dim Rows As List(Of String) = Sales(Db, ReportByProduct:=True)
             Assert.Contains("2) F01 Rice 50.00 2.0 28.57% 100.00 38.46% 0.00 100.00 40.00% V", Rows)
             Assert.Contains("Total 250.00 0.00 16.36", Rows)
+            Assert.Contains("7.0 260.00 10.00 5.35 255.35", Rows)
             Assert.Equal({"2026-12-01  1 2 RC 190.00 12.43", "2026-12-02  3 4 RC 60.00 3.93"}, VATRows(Db))
+            ' Sales, pay types and payments of the other views come from the same copies.
+            Assert.Equal({"01/12/2026 2 200.00 10.00 0.00 190.00 190.00 12.43 120.00 70.00 190.00 -", "02/12/2026 1 60.00 0.00 5.35 65.35 60.00 3.93 40.00 20.00 60.00 -5.35"}, Sales(Db).Take(2))
+            Assert.Equal("RC2612/000001 (TX2612/000005) : 01/12/2026 10:40:00", Sales(Db, 0, ExpandReceipt:=True)(0))
         End Using
     End Sub
 End Class
