@@ -16,19 +16,18 @@ Partial Public Class StReports
         Dim DocHeader As String
         Dim BGColorDT As String
         Dim PayDetailID, ComputerID, TransactionID As String
-        Dim count, Eixts As Integer
+        Dim count, ItemNumber As Integer
         Dim ReceiptID As String
         Dim DiscountGroup() As Double
         Dim NumRec2 As Integer
         Dim RecDate As Date
-        Dim ShopTransactionID, ShopComputerID, ShopOrderID, ProductCnt As Integer
-        Dim ProductVAT, ProductSalePrice, SalePriceVAT As Double
+        Dim ShopTransactionID, ShopComputerID, ShopOrderID As Integer
+        Dim ProductSalePrice, SalePriceVAT As Double
         Dim SalePriceDesc As String
         Dim SummaryTotal As Double
         Dim i As Integer
         Dim dtt As DataTable
         Dim dtt2 As DataTable
-        Dim CatName As String = ""
         Dim objCat As CCategory
         Dim objPrefer As CPreferences
         Dim TotalTransactionPrice As Double
@@ -37,9 +36,7 @@ Partial Public Class StReports
         Dim TotalBeforeVAT As Double
         Dim TotalTransactionVAT As Double
         Dim GrandTotalTransactionAmount As Double
-        Dim TotalVatableTransaction As Double
-        Dim TotalServiceCharge As Double
-        Dim TotalOrderDiscount As Double
+        Dim TotalOrderAmount As Double
         Dim SumTotalPrice As Double
         Dim SumTotalDiscount As Double
         Dim SumTotalSale As Double
@@ -49,7 +46,6 @@ Partial Public Class StReports
         Dim SumProductVAT As Double
         Dim SumProductPrice As Double
         Dim SumProductDiscount As Double
-        Dim VoidSumTotalPrice As Double
         Dim VoidSumTotalDiscount As Double
         Dim VoidSumTotalSale As Double
         Dim VoidSumTotalVAT As Double
@@ -87,23 +83,20 @@ Partial Public Class StReports
         TotalBeforeVAT = 0
         TotalTransactionVAT = 0
         GrandTotalTransactionAmount = 0
-        TotalVatableTransaction = 0
         SumTotalPrice = 0
         SumTotalDiscount = 0
         SumTotalSale = 0
         SumPriceBeforeVAT = 0
         SumProductVAT = 0
         SumTotalVatable = 0
-        TotalServiceCharge = 0
         SumTotalVAT = 0
-        TotalOrderDiscount = 0
+        TotalOrderAmount = 0
         SumProductPrice = 0
         SumProductDiscount = 0
         VoidSumTotalDiscount = 0
         VoidTotalBeforeVAT = 0
         VoidSumTotalVAT = 0
         VoidSumTotalSale = 0
-        VoidSumTotalPrice = 0
         VoidTotalServiceCharge = 0
         VoidTotalServiceChargeVAT = 0
         VoidSumTotalVatable = 0
@@ -182,9 +175,7 @@ Partial Public Class StReports
                     If Not count = 0 Then
                         ct.Append("<tr bgColor=""" & BGColorDT & """>") '<tr>
                         ct.Append("<td colspan=""4"" align=""right"" class=""" & ClassDT & """>Summary</td>")
-                        ' TotalOrderDiscount holds the sum of Amount, the item quantities, so this
-                        ' cell lines up under the quantity column.
-                        ct.Append("<td align=""right"" class=""" & ClassDT & """>" & Format(TotalOrderDiscount, "##,##0.00") & "</td>")
+                        ct.Append("<td align=""right"" class=""" & ClassDT & """>" & Format(TotalOrderAmount, "##,##0.00") & "</td>")
                         If VatType = "V" Then
                             'Include VAT
                             ct.Append("<td align=""right"" class=""" & ClassDT & """>" & Format(TotalTransactionPrice, "##,##0.00") & "</td>") 'Without Discount
@@ -412,13 +403,13 @@ Partial Public Class StReports
 
                     ' Item numbering restarts at 1 for each receipt, and all per-receipt totals
                     ' and payment dedupe lists start empty.
-                    Eixts = 1
+                    ItemNumber = 1
                     TotalTransactionDiscount = 0
                     TotalTransactionOtherDiscount = 0
                     TotalBeforeVAT = 0
                     TotalTransactionVAT = 0
                     GrandTotalTransactionAmount = 0
-                    TotalOrderDiscount = 0
+                    TotalOrderAmount = 0
                     TotalTransactionPrice = 0
                     comma1 = ","
                     comma2 = ","
@@ -440,7 +431,7 @@ Partial Public Class StReports
 
                 ct.Append("<tr bgColor=""" & BGColorDT & """>")
 
-                ct.Append("<td align=""right"" class=""" & ClassDT & """>" & Eixts.ToString & ")</td>")
+                ct.Append("<td align=""right"" class=""" & ClassDT & """>" & ItemNumber.ToString & ")</td>")
 
                 If Not IsDBNull(dtTable.Rows(count).Item("ProductCode")) Then
                     ct.Append("<td align=""left"" class=""" & ClassDT & """>" & EncodeReportText(dtTable.Rows(count).Item("ProductCode")) & "</td>")
@@ -471,7 +462,7 @@ Partial Public Class StReports
                 ' Both values are needed for the price cells; otherwise three 0.00 cells keep the
                 ' columns aligned.
                 If Not IsDBNull(dtTable.Rows(count).Item("RetailPrice")) And Not IsDBNull(dtTable.Rows(count).Item("Amount")) Then
-                    TotalOrderDiscount = TotalOrderDiscount + dtTable.Rows(count).Item("Amount")
+                    TotalOrderAmount = TotalOrderAmount + dtTable.Rows(count).Item("Amount")
 
                     If dtTable.Rows(count).Item("ProductSettype") < 0 Then
                         ProductPrice = 0
@@ -661,7 +652,7 @@ Partial Public Class StReports
                 ct.Append("<td align=""center"" class=""" & ClassDT & """>" & ProductVatType & "</td>")
 
                 ct.Append("</tr>")
-                Eixts = Eixts + 1
+                ItemNumber = ItemNumber + 1
             End If
 
             ' Each payment detail is reported once per receipt even though it repeats on every
@@ -728,13 +719,13 @@ Partial Public Class StReports
             ShopOrderID = dtTable.Rows(count).Item("OID")
             RecDate = dtTable.Rows(count).Item("SaleDate")
         Next
-        ' Footer for the last receipt. Eixts is non-zero only after at least one item row, which
+        ' Footer for the last receipt. ItemNumber is non-zero only after at least one item row, which
         ' also means dtTable has rows. After the For loop, count equals Rows.Count, so count - 1
         ' is the last row. An empty table skips this block, which would otherwise read Rows(-1).
-        If Eixts > 0 Then
+        If ItemNumber > 0 Then
             ct.Append("<tr bgColor=""" & BGColorDT & """>") '<tr>
             ct.Append("<td colspan=""4"" align=""right"" class=""" & ClassDT & """>Summary</td>")
-            ct.Append("<td align=""right"" class=""" & ClassDT & """>" & Format(TotalOrderDiscount, "##,##0.00") & "</td>")
+            ct.Append("<td align=""right"" class=""" & ClassDT & """>" & Format(TotalOrderAmount, "##,##0.00") & "</td>")
             If VatType = "V" Then
                 'Include VAT
                 ct.Append("<td align=""right"" class=""" & ClassDT & """>" & Format(TotalTransactionPrice, "##,##0.00") & "</td>") 'Without Discount
