@@ -10,25 +10,14 @@ Partial Public Class StReports
                                         ByVal PayByCreditMoney As DataTable, ByVal objCnn As OdbcConnection, Optional ByVal OutletName As String = "") As String
         Dim BGColor As String = "white"
         Dim GrandPackage As Double = 0
-        Dim TotalPackage As Double = 0
         Dim TotalSpecialDiscount As Double = 0
         Dim GrandSpecialDiscount As Double = 0
         Dim TotalVAT As Double = 0
         Dim GrandVAT As Double = 0
-        Dim TotalGP As Double = 0
         Dim GrandLessVAT As Double = 0
         Dim TotalLessVAT As Double = 0
-        Dim GrandVoidPrice As Double = 0
-        Dim TotalVoidPrice As Double = 0
-        Dim GrandVoidVAT As Double = 0
-        Dim GrandVoidLessVAT As Double = 0
-        Dim TotalVoidLessVAT As Double = 0
-        Dim GrandVoidPackage As Double = 0
-        Dim TotalVoidPackage As Double = 0
-        Dim TotalVoidGrandPrice As Double = 0
-        Dim GrandVoidGrandPrice As Double = 0
-        Dim GrandPrice As Double = 0
-        Dim TotalPrice As Double = 0
+        Dim GrandQty As Double = 0
+        Dim TotalQty As Double = 0
         Dim GrandTotalVAT As Double = 0
         Dim TotalTotalVAT As Double = 0
         Dim GrandTotalPackage As Double = 0
@@ -38,12 +27,12 @@ Partial Public Class StReports
         Dim TotalRetailPrice As Double = 0
         Dim GrandRetailPrice As Double = 0
         Dim Total As Double = 0
-        Dim GrandTotal1 As Double = 0
-        Dim GrandTotal2 As Double = 0
-        Dim GrandTotal3 As Double = 0
-        Dim GrandTotal4 As Double = 0
-        Dim GrandTotal5 As Double = 0
-        Dim GrandTotal6 As Double = 0
+        Dim SumTotalSale As Double = 0
+        Dim SumServiceCharge As Double = 0
+        Dim SumBeforeVAT As Double = 0
+        Dim SumVAT As Double = 0
+        Dim SumQty As Double = 0
+        Dim SumRetailPrice As Double = 0
         Dim dblTotalDisc As Double = 0
         Dim dblTotalDiscAmount() As Double = {0, 0, 0, 0, 0, 0, 0, 0}
         Dim sResult As String = ""
@@ -51,7 +40,6 @@ Partial Public Class StReports
         Dim dblProductRetailPrice As Double = 0
         Dim dblAmount As Double
         Dim dblTotalValue As Double
-        Dim intTransVAT As Integer
         Dim objPref As POSMySQL.POSControl.CPreferences
         objPref = New POSMySQL.POSControl.CPreferences
         Dim dtProperty As DataTable = objPref.PropertyInfo(1, objCnn)
@@ -61,7 +49,7 @@ Partial Public Class StReports
         Dim strVATType As String
 
         Dim PrintCount As Integer = 1
-        Dim dblServiceCharge As Double
+        Dim dblUnitPrice As Double
         Dim dblSubTotalbfVAT As Double = 0
         Dim dblTotalRetail As Double = 0
 
@@ -76,7 +64,6 @@ Partial Public Class StReports
             End If
         Next
 
-        Dim counter As Integer
         Dim currDeptID As Integer
         Dim prevDeptID As Integer
         Dim currGroupID As Integer
@@ -97,8 +84,8 @@ Partial Public Class StReports
                 If r <> 0 Then
                     strBuilder = strBuilder.Append("<tr bgColor=""" & BGColor & """>")
                     strBuilder = strBuilder.Append("<td colspan=""4"" align=""right"" class=""" + CL + """>Total for " + dtTable.Rows(r - 1).Item("ProductDeptName") + "</td>")
-                    strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalPrice, "##,##0.0") & "</td>")
-                    strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalPrice / TotalAmount * 100, "##,##0.00") & "%</td>")
+                    strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalQty, "##,##0.0") & "</td>")
+                    strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalQty / TotalAmount * 100, "##,##0.00") & "%</td>")
                     strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalRetailPrice, "##,##0.00") & "</td>")
                     strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalRetailPrice / dblTotalRetail * 100, "##,##0.00") & "%</td>")
                     strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalTotalVAT + TotalSpecialDiscount, "##,##0.00") & "</td>")
@@ -111,14 +98,14 @@ Partial Public Class StReports
                     GrandLessVAT += TotalLessVAT
                     GrandGrandTotal += TotalGrandTotal
                     GrandRetailPrice += TotalRetailPrice
-                    GrandPrice += TotalPrice
+                    GrandQty += TotalQty
                 End If
                 If prevGroupID <> currGroupID Then
                     If r <> 0 Then
                         strBuilder = strBuilder.Append("<tr bgColor=""" & GrayBGColor & """>")
                         strBuilder = strBuilder.Append("<td colspan=""4"" align=""right"" class=""" + CL + """>Summary for " + dtTable.Rows(r - 1).Item("ProductGroupName") + " group</td>")
-                        strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(GrandPrice, "##,##0.0") & "</td>")
-                        strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(GrandPrice / TotalAmount * 100, "##,##0.00") & "%</td>")
+                        strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(GrandQty, "##,##0.0") & "</td>")
+                        strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(GrandQty / TotalAmount * 100, "##,##0.00") & "%</td>")
                         strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(GrandRetailPrice, "##,##0.00") & "</td>")
                         strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(GrandRetailPrice / dblTotalRetail * 100, "##,##0.00") & "%</td>")
                         strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(GrandTotalVAT + GrandTotalPackage, "##,##0.00") & "</td>")
@@ -132,7 +119,7 @@ Partial Public Class StReports
                     GrandLessVAT = 0
                     GrandGrandTotal = 0
                     GrandRetailPrice = 0
-                    GrandPrice = 0
+                    GrandQty = 0
                 End If
                 strBuilder = strBuilder.Append("<tr><td colspan=""12"" class=""tdHeader"" bgColor=""" + AdminBGColor + """>" + dtTable.Rows(r).Item("ProductGroupName") + " :: " + dtTable.Rows(r).Item("ProductDeptName") + "</td></tr>")
                 PrintCount = 1
@@ -142,7 +129,7 @@ Partial Public Class StReports
                 TotalLessVAT = 0
                 TotalGrandTotal = 0
                 TotalRetailPrice = 0
-                TotalPrice = 0
+                TotalQty = 0
             End If
             strBuilder = strBuilder.Append("<tr bgColor=""" & BGColor & """>")
             strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & PrintCount.ToString & ")</td>")
@@ -168,8 +155,8 @@ Partial Public Class StReports
             If Not IsDBNull(dtTable.Rows(r).Item("Amount")) Then
                 dblAmount = dtTable.Rows(r).Item("Amount")
                 If dtTable.Rows(r).Item("TransactionStatusID") = 2 Then
-                    TotalPrice += dblAmount
-                    GrandTotal5 += dblAmount
+                    TotalQty += dblAmount
+                    SumQty += dblAmount
                 End If
             Else
                 dblAmount = 0
@@ -182,8 +169,8 @@ Partial Public Class StReports
                     dblProductRetailPrice = dtTable.Rows(r).Item("TotalRetailPrice") + dtTable.Rows(r).Item("ProductExcludeVAT")
                 End If
 
-                If dblAmount <> 0 Then dblServiceCharge = dblProductRetailPrice / dblAmount Else dblServiceCharge = 0
-                strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(dblServiceCharge, "##,##0.00") & "</td>")
+                If dblAmount <> 0 Then dblUnitPrice = dblProductRetailPrice / dblAmount Else dblUnitPrice = 0
+                strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(dblUnitPrice, "##,##0.00") & "</td>")
                 If dblAmount > 0 Then
                     strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(dblAmount, "##,##0.0") & "</td>")
                     strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(dblAmount / TotalAmount * 100, "##,##0.00") & "%</td>")
@@ -195,7 +182,7 @@ Partial Public Class StReports
                 strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(dblProductRetailPrice / dblTotalRetail * 100, "##,##0.00") & "%</td>")
                 If dtTable.Rows(r).Item("TransactionStatusID") = 2 And dtTable.Rows(r).Item("ProductSettype") >= 0 Then
                     TotalRetailPrice += dtTable.Rows(r).Item("TotalRetailPrice") + dtTable.Rows(r).Item("ProductExcludeVAT")
-                    GrandTotal6 += dtTable.Rows(r).Item("TotalRetailPrice") + dtTable.Rows(r).Item("ProductExcludeVAT")
+                    SumRetailPrice += dtTable.Rows(r).Item("TotalRetailPrice") + dtTable.Rows(r).Item("ProductExcludeVAT")
                 End If
             Else
                 strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & "0.00" + "</td>")
@@ -208,7 +195,7 @@ Partial Public Class StReports
                 End If
                 strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & "0.00" + "</td>")
                 strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & "0.00" + "</td>")
-                dblServiceCharge = 0
+                dblUnitPrice = 0
             End If
 
             If Not IsDBNull(dtTable.Rows(r).Item("TotalRetailPrice")) And Not IsDBNull(dtTable.Rows(r).Item("TotalPrice")) And dtTable.Rows(r).Item("ProductSettype") >= 0 Then
@@ -267,15 +254,15 @@ Partial Public Class StReports
                     dblTotalValue = 0
                 End If
                 If dtTable.Rows(r).Item("TransactionStatusID") = 2 Then
-                    TotalVAT += dtTable.Rows(r).Item("SalePriceBeforeVAT")
-                    GrandTotal3 += dtTable.Rows(r).Item("SalePriceBeforeVAT")
+                    TotalLessVAT += dtTable.Rows(r).Item("SalePriceBeforeVAT")
+                    SumBeforeVAT += dtTable.Rows(r).Item("SalePriceBeforeVAT")
                 End If
             End If
 
             If Not IsDBNull(dtTable.Rows(r).Item("ProductVAT")) Then
                 If dtTable.Rows(r).Item("TransactionStatusID") = 2 Then
-                    TotalLessVAT += dtTable.Rows(r).Item("ProductVAT")
-                    GrandTotal4 += dtTable.Rows(r).Item("ProductVAT")
+                    TotalVAT += dtTable.Rows(r).Item("ProductVAT")
+                    SumVAT += dtTable.Rows(r).Item("ProductVAT")
                 End If
             End If
             strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(dblProductRetailPrice - dblMemberDiscount - dblTotalDisc, "##,##0.00") & "</td>")
@@ -284,7 +271,7 @@ Partial Public Class StReports
             If dtTable.Rows(r).Item("ProductSettype") >= 0 Then
                 If dtTable.Rows(r).Item("TransactionStatusID") = 2 Then
                     TotalGrandTotal += dblProductRetailPrice - dblMemberDiscount - dblTotalDisc
-                    GrandTotal1 += dblProductRetailPrice - dblMemberDiscount - dblTotalDisc
+                    SumTotalSale += dblProductRetailPrice - dblMemberDiscount - dblTotalDisc
                 Else
                     GrandPackage += dblProductRetailPrice - dblMemberDiscount - dblTotalDisc
                 End If
@@ -319,8 +306,8 @@ Partial Public Class StReports
             Else
                 strBuilder = strBuilder.Append("<td colspan=""4"" align=""right"" class=""" & CL & """></td>")
             End If
-            strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalPrice, "##,##0.0") & "</td>")
-            strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalPrice / TotalAmount * 100, "##,##0.00") & "%</td>")
+            strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalQty, "##,##0.0") & "</td>")
+            strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalQty / TotalAmount * 100, "##,##0.00") & "%</td>")
             strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalRetailPrice, "##,##0.00") & "</td>")
             strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalRetailPrice / dblTotalRetail * 100, "##,##0.00") & "%</td>")
             strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalTotalVAT + TotalSpecialDiscount, "##,##0.00") & "</td>")
@@ -330,8 +317,8 @@ Partial Public Class StReports
             If dtTable.Rows.Count > 0 Then
                 strBuilder = strBuilder.Append("<tr bgColor=""" & GrayBGColor & """>")
                 strBuilder = strBuilder.Append("<td colspan=""4"" align=""right"" class=""" + CL + """>Summary for " + dtTable.Rows(r - 1).Item("ProductGroupName") + " group</td>")
-                strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalPrice + GrandPrice, "##,##0.0") & "</td>")
-                strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format((TotalPrice + GrandPrice) / TotalAmount * 100, "##,##0.00") & "%</td>")
+                strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(TotalQty + GrandQty, "##,##0.0") & "</td>")
+                strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format((TotalQty + GrandQty) / TotalAmount * 100, "##,##0.00") & "%</td>")
                 strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(GrandRetailPrice + TotalRetailPrice, "##,##0.00") & "</td>")
                 strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format((GrandRetailPrice + TotalRetailPrice) / dblTotalRetail * 100, "##,##0.00") & "%</td>")
                 strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(GrandTotalVAT + TotalTotalVAT + GrandTotalPackage + TotalSpecialDiscount, "##,##0.00") & "</td>")
@@ -342,13 +329,13 @@ Partial Public Class StReports
             If ShowSummary = False Then
                 strBuilder = strBuilder.Append("<tr bgColor=""" & GrayBGColor & """>")
                 strBuilder = strBuilder.Append("<td colspan=""7"" align=""right"" class=""" & CL & """>Grand Total</td>")
-                strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(GrandTotal3, "##,##0.00") & "</td>")
-                strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(GrandTotal4, "##,##0.00") & "</td>")
-                strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(GrandTotal1, "##,##0.00") & "</td>")
+                strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(SumBeforeVAT, "##,##0.00") & "</td>")
+                strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(SumVAT, "##,##0.00") & "</td>")
+                strBuilder = strBuilder.Append("<td align=""right"" class=""" & CL & """>" & Format(SumTotalSale, "##,##0.00") & "</td>")
                 strBuilder = strBuilder.Append("<td></td></tr>")
             End If
         End If
-        VATTotal = GrandTotal4
+        VATTotal = SumVAT
         strBuilder = strBuilder.Append("</table>")
         Dim PaymentTable As String
         If ShowSummary Then
@@ -376,13 +363,13 @@ Partial Public Class StReports
             Dim dt1 As DataTable = objDB.List("select SUM(IF(a.TransactionVAT = 0,a.ServiceCharge+a.ServiceChargeVAT,a.ServiceCharge)) AS ServiceCharge, SUM(IF(a.TransactionVAT=0,0,a.ServiceChargeVAT)) AS ServiceChargeVAT " & _
                                               "from  ordertransaction" & OutletName & " a, PickTransactionDetail aa WHERE a.TransactionID=aa.TransactionID AND a.ComputerID=aa.ComputerID AND a.TransactionStatusID=2 AND a.ReceiptID > 0 AND a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & sShopBound, objCnn)
             If Not IsDBNull(dt1.Rows(0).Item("ServiceCharge")) Then
-                GrandTotal2 = dt1.Rows(0).Item("ServiceCharge") + dt1.Rows(0).Item("ServiceChargeVAT")
+                SumServiceCharge = dt1.Rows(0).Item("ServiceCharge") + dt1.Rows(0).Item("ServiceChargeVAT")
                 dblServiceChargeVAT = dt1.Rows(0).Item("ServiceChargeVAT")
-                GrandTotal4 += dt1.Rows(0).Item("ServiceChargeVAT")
-                GrandTotal1 += dt1.Rows(0).Item("ServiceCharge") + dt1.Rows(0).Item("ServiceChargeVAT")
-                GrandTotal3 += dt1.Rows(0).Item("ServiceCharge")
+                SumVAT += dt1.Rows(0).Item("ServiceChargeVAT")
+                SumTotalSale += dt1.Rows(0).Item("ServiceCharge") + dt1.Rows(0).Item("ServiceChargeVAT")
+                SumBeforeVAT += dt1.Rows(0).Item("ServiceCharge")
             Else
-                GrandTotal2 = 0
+                SumServiceCharge = 0
             End If
 
             strBuilder = strBuilder.Append("<table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"" width=""100%"">")
@@ -395,25 +382,25 @@ Partial Public Class StReports
             strBuilder = strBuilder.Append("<td align=""center"" class=""smallText"">Total Sale</td>")
             strBuilder = strBuilder.Append("</tr>")
             strBuilder = strBuilder.Append("<tr bgColor=""white"">")
-            strBuilder = strBuilder.Append("<td align=""right"" class=""smallText"">" & Format(GrandTotal5, "##,##0.0") & "</td>")
-            strBuilder = strBuilder.Append("<td align=""right"" class=""smallText"">" & Format(GrandTotal6, "##,##0.00") & "</td>")
+            strBuilder = strBuilder.Append("<td align=""right"" class=""smallText"">" & Format(SumQty, "##,##0.0") & "</td>")
+            strBuilder = strBuilder.Append("<td align=""right"" class=""smallText"">" & Format(SumRetailPrice, "##,##0.00") & "</td>")
             strBuilder = strBuilder.Append("<td align=""right"" class=""smallText"">" & Format(GrandRetailDiff + GrandSpecialDiscount, "##,##0.00") & "</td>")
             If strShopVATType = "V" Then
-                strBuilder = strBuilder.Append("<td align=""right"" class=""smallText"">" & Format(GrandTotal2, "##,##0.00") & "</td>")
+                strBuilder = strBuilder.Append("<td align=""right"" class=""smallText"">" & Format(SumServiceCharge, "##,##0.00") & "</td>")
             Else
-                strBuilder = strBuilder.Append("<td align=""right"" class=""smallText"">" & Format(GrandTotal2 - dblServiceChargeVAT, "##,##0.00") & "</td>")
+                strBuilder = strBuilder.Append("<td align=""right"" class=""smallText"">" & Format(SumServiceCharge - dblServiceChargeVAT, "##,##0.00") & "</td>")
             End If
-            strBuilder = strBuilder.Append("<td align=""right"" class=""smallText"">" & Format(GrandTotal1, "##,##0.00") & "</td>")
+            strBuilder = strBuilder.Append("<td align=""right"" class=""smallText"">" & Format(SumTotalSale, "##,##0.00") & "</td>")
             strBuilder = strBuilder.Append("</tr>")
             strBuilder = strBuilder.Append("</table>")
 
             dblTotalDiscAmount(0) = GrandRetailDiff + GrandSpecialDiscount
             dblTotalDiscAmount(1) += GrandRetailDiff
 
-            PaymentTable = SaleReportSummary(Total, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, GrandTotal4, GrandTotal1, GrandPackage, PaymentResult, PayByCreditMoney, dblTotalDiscAmount, True, False, objCnn)
+            PaymentTable = SaleReportSummary(Total, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, SumVAT, SumTotalSale, GrandPackage, PaymentResult, PayByCreditMoney, dblTotalDiscAmount, True, False, objCnn)
             strBuilder = strBuilder.Append(PaymentTable)
         End If
-        grandTotal = GrandTotal1
+        grandTotal = SumTotalSale
         ResultString = strBuilder.ToString
     End Function
 End Class
