@@ -21,10 +21,10 @@ Partial Public Class StReports
         Dim OutletName As String
         Dim objPref As POSMySQL.POSControl.CPreferences
         Dim dtbPref As DataTable
-        Dim MaxLen As Integer
+        Dim ZeroCount As Integer
         Dim QueryDesc As String = ""
         Dim strQueryCommand As String
-        Dim Optional0ReceiptMonth As String = ""
+        Dim StrSaleSearchCriteria As String = ""
         Dim ShopString As String
 
         strQueryCommand = ""
@@ -33,7 +33,7 @@ Partial Public Class StReports
         dtbPref = objPref.PropertyInfo(1, objCnn)
         If dtbPref.Rows(0).Item("ImportDataToCopyTable") = 1 Then
             ShopString = ""
-            For MaxLen = 1 To (4 - Len(ShopID.ToString()))
+            For ZeroCount = 1 To (4 - Len(ShopID.ToString()))
                 ShopString += "0"
             Next
             OutletName = ShopString & ShopID.ToString()
@@ -74,18 +74,18 @@ Partial Public Class StReports
         If ShopID > 0 Then
             StrSearchCriteria = StrSearchCriteria + " AND a.ShopID IN (" + QueryDesc + ")"
             StrPaySearchCriteria += " AND ShopID IN (" + QueryDesc + ")"
-            Optional0ReceiptMonth += " AND a.ShopID IN (" + QueryDesc + ")"
+            StrSaleSearchCriteria += " AND a.ShopID IN (" + QueryDesc + ")"
         End If
 
         If StartDate <> "" And EndDate <> "" Then
             StrSearchCriteria = StrSearchCriteria + " AND (a.SaleDate >= " + StartDate + " AND a.SaleDate < " + EndDate + ")"
             StrPaySearchCriteria += " AND (PayDate >= " + StartDate + " AND PayDate < " + EndDate + ")"
-            Optional0ReceiptMonth += " AND (a.SaleDate >= " + StartDate + " AND a.SaleDate < " + EndDate + ")"
+            StrSaleSearchCriteria += " AND (a.SaleDate >= " + StartDate + " AND a.SaleDate < " + EndDate + ")"
         End If
 
         If Trim(StrPaySearchCriteria) = "" Then
             StrPaySearchCriteria = " AND 0=1"
-            Optional0ReceiptMonth = " AND 0=1"
+            StrSaleSearchCriteria = " AND 0=1"
         End If
 
         Dim strSortField As String
