@@ -8,14 +8,14 @@ Partial Public Class StReports
     ''' </summary>
     Public Function SaleReportByDate(ByRef GraphData As System.Data.DataSet, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal ShopID As Integer, ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal dtTable As System.Data.DataTable, ByVal PaymentResult As System.Data.DataTable, ByVal PayByCreditMoney As System.Data.DataTable, ByVal PayTypeList As System.Data.DataTable, ByVal PayTypeData As System.Data.DataTable, ByVal displaygraph As Boolean, ByVal DisplayReceipt As Boolean, ByVal objCnn As Odbc.OdbcConnection) As String
 
-        Dim PayTypeSummation() As Double
+        Dim DiscountGroup() As Double
         Dim ConvertDate, VATtype As String
         Dim RecordSummaryPercent As Double
         Dim displayDiscount As Boolean
         Dim objCat As New POSMySQL.POSControl.CCategory
         Dim Preference As New POSMySQL.POSControl.CPreferences
         Dim TotalPay, TGrandTotal, TServiceChargeNVat As Double
-        Dim TNotDivide, TTotalUsedPoint As Integer
+        Dim TTotalBill As Integer
         Dim TDiscount As Double
         Dim TGrandTotalDiscount1, PayTypeTotal, TRetailPrice, TServiceCharge, TServiceChargeVAT, TotalUsedPackageDiscount, TVAT, TTranVATable, TNetTotal As Double
         Dim ShowPrePaidSummary, ShowSummary As Boolean
@@ -26,10 +26,9 @@ Partial Public Class StReports
         Dim dtPreference As DataTable = Preference.PropertyInfo(1, objCnn)
         InputData = New System.Text.StringBuilder
         Dim ResultTable As DataTable
-        Dim NewDate As String
         Dim SummaryByPayType() As Double
         Dim SummarySecondByPayType() As Double
-        Dim prdtlvl As DataTable
+        Dim OtherReceiptDocType As DataTable
         Dim OtherREV As String
         Dim Color As String
         Dim LineTotalPay, TotalPayDiscount, SummaryReceiveCreditMoney, GrandNotInRevenue, TNotInRevenue1 As Double
@@ -43,8 +42,7 @@ Partial Public Class StReports
         TServiceChargeNVat = 0
         TVAT = 0
         TGrandTotal = 0
-        TNotDivide = 0
-        TTotalUsedPoint = 0
+        TTotalBill = 0
         TNetTotal = 0
         LineTotalPay = 0
         SummaryReceiveCreditMoney = 0
@@ -58,7 +56,7 @@ Partial Public Class StReports
         ' Discount buckets passed on to SaleReportSummary: 0 is total discount (set after the
         ' loop), 1 is price promotion plus retail-minus-price, 2 member, 3 staff, 4 coupon, 5
         ' voucher, 6 the three "other" discounts. Index 7 is never written here.
-        ReDim PayTypeSummation(7)
+        ReDim DiscountGroup(7)
         ' With an empty PayTypeList these become zero-length arrays, and the pay-type loops do
         ' nothing.
         ReDim SummaryByPayType(PayTypeList.Rows.Count - 1)
@@ -86,7 +84,7 @@ Partial Public Class StReports
         dt.Columns.Add("Value1", GetType(System.Double))
 
 
-        Dim DocTypeHeader, TaxInvoiceHeader, BillPayHeader As String, Data, ActionURL, FooterText As String
+        Dim DocTypeHeader, BillPayHeader As String, Data, FooterText As String
 
         FooterText = ""
         OtherREV = ""
@@ -112,10 +110,10 @@ Partial Public Class StReports
             End If
 
             '' Other Receipt Header
-            prdtlvl = objCat.GetDocType(1, 0, 35, 1, objCnn)
-            If prdtlvl.Rows.Count > 0 Then
+            OtherReceiptDocType = objCat.GetDocType(1, 0, 35, 1, objCnn)
+            If OtherReceiptDocType.Rows.Count > 0 Then
 
-                OtherREV = prdtlvl.Rows.Item(0).Item("DocumentTypeHeader")
+                OtherREV = OtherReceiptDocType.Rows.Item(0).Item("DocumentTypeHeader")
             End If
 
         End If
@@ -157,93 +155,93 @@ Partial Public Class StReports
                 If dtTable.Rows(r).Item("TransactionStatusID") = 2 Then
                     If Not IsDBNull(dtTable.Rows(r).Item("MemberDiscount")) Then
                         Total1 = Total1 + dtTable.Rows(r).Item("MemberDiscount")
-                        PayTypeSummation(2) = PayTypeSummation(2) + dtTable.Rows(r).Item("MemberDiscount")
+                        DiscountGroup(2) = DiscountGroup(2) + dtTable.Rows(r).Item("MemberDiscount")
                     End If
 
                     If Not IsDBNull(dtTable.Rows(r).Item("StaffDiscount")) Then
                         Total1 = Total1 + dtTable.Rows(r).Item("StaffDiscount")
-                        PayTypeSummation(3) = PayTypeSummation(3) + dtTable.Rows(r).Item("StaffDiscount")
+                        DiscountGroup(3) = DiscountGroup(3) + dtTable.Rows(r).Item("StaffDiscount")
                     End If
 
                     If Not IsDBNull(dtTable.Rows(r).Item("CouponDiscount")) Then
                         Total1 = Total1 + dtTable.Rows(r).Item("CouponDiscount")
-                        PayTypeSummation(4) = PayTypeSummation(4) + dtTable.Rows(r).Item("CouponDiscount")
+                        DiscountGroup(4) = DiscountGroup(4) + dtTable.Rows(r).Item("CouponDiscount")
                     End If
 
                     If Not IsDBNull(dtTable.Rows(r).Item("OtherPercentDiscount")) Then
                         Total1 = Total1 + dtTable.Rows(r).Item("OtherPercentDiscount")
-                        PayTypeSummation(6) = PayTypeSummation(6) + dtTable.Rows(r).Item("OtherPercentDiscount")
+                        DiscountGroup(6) = DiscountGroup(6) + dtTable.Rows(r).Item("OtherPercentDiscount")
                     End If
 
                     If Not IsDBNull(dtTable.Rows(r).Item("EachProductOtherDiscount")) Then
                         Total1 = Total1 + dtTable.Rows(r).Item("EachProductOtherDiscount")
-                        PayTypeSummation(6) = PayTypeSummation(6) + dtTable.Rows(r).Item("EachProductOtherDiscount")
+                        DiscountGroup(6) = DiscountGroup(6) + dtTable.Rows(r).Item("EachProductOtherDiscount")
                     End If
 
                     If Not IsDBNull(dtTable.Rows(r).Item("VoucherDiscount")) Then
                         Total1 = Total1 + dtTable.Rows(r).Item("VoucherDiscount")
-                        PayTypeSummation(5) = PayTypeSummation(5) + dtTable.Rows(r).Item("VoucherDiscount")
+                        DiscountGroup(5) = DiscountGroup(5) + dtTable.Rows(r).Item("VoucherDiscount")
                     End If
 
                     If Not IsDBNull(dtTable.Rows(r).Item("OtherAmountDiscount")) Then
                         Total1 = Total1 + dtTable.Rows(r).Item("OtherAmountDiscount")
-                        PayTypeSummation(6) = PayTypeSummation(6) + dtTable.Rows(r).Item("OtherAmountDiscount")
+                        DiscountGroup(6) = DiscountGroup(6) + dtTable.Rows(r).Item("OtherAmountDiscount")
                     End If
 
                     If Not IsDBNull(dtTable.Rows(r).Item("PricePromotionDiscount")) Then
                         Total1 = Total1 + dtTable.Rows(r).Item("PricePromotionDiscount")
-                        PayTypeSummation(1) = PayTypeSummation(1) + dtTable.Rows(r).Item("PricePromotionDiscount")
+                        DiscountGroup(1) = DiscountGroup(1) + dtTable.Rows(r).Item("PricePromotionDiscount")
                     End If
 
                     If Not IsDBNull(dtTable.Rows(r).Item("RetailPrice")) And Not IsDBNull(dtTable.Rows(r).Item("Price")) Then
                         Total1 = Total1 + (dtTable.Rows(r).Item("RetailPrice") - dtTable.Rows(r).Item("Price"))
-                        PayTypeSummation(1) = PayTypeSummation(1) + (dtTable.Rows(r).Item("RetailPrice") - dtTable.Rows(r).Item("Price"))
+                        DiscountGroup(1) = DiscountGroup(1) + (dtTable.Rows(r).Item("RetailPrice") - dtTable.Rows(r).Item("Price"))
                     End If
                 End If
             Else
                 If Not IsDBNull(dtTable.Rows(r).Item("MemberDiscount")) Then
                     Total1 = Total1 + dtTable.Rows(r).Item("MemberDiscount")
-                    PayTypeSummation(2) = PayTypeSummation(2) + dtTable.Rows(r).Item("MemberDiscount")
+                    DiscountGroup(2) = DiscountGroup(2) + dtTable.Rows(r).Item("MemberDiscount")
                 End If
 
                 If Not IsDBNull(dtTable.Rows(r).Item("StaffDiscount")) Then
                     Total1 = Total1 + dtTable.Rows(r).Item("StaffDiscount")
-                    PayTypeSummation(3) = PayTypeSummation(3) + dtTable.Rows(r).Item("StaffDiscount")
+                    DiscountGroup(3) = DiscountGroup(3) + dtTable.Rows(r).Item("StaffDiscount")
                 End If
 
                 If Not IsDBNull(dtTable.Rows(r).Item("CouponDiscount")) Then
                     Total1 = Total1 + dtTable.Rows(r).Item("CouponDiscount")
-                    PayTypeSummation(4) = PayTypeSummation(4) + dtTable.Rows(r).Item("CouponDiscount")
+                    DiscountGroup(4) = DiscountGroup(4) + dtTable.Rows(r).Item("CouponDiscount")
                 End If
 
                 If Not IsDBNull(dtTable.Rows(r).Item("OtherPercentDiscount")) Then
                     Total1 = Total1 + dtTable.Rows(r).Item("OtherPercentDiscount")
-                    PayTypeSummation(6) = PayTypeSummation(6) + dtTable.Rows(r).Item("OtherPercentDiscount")
+                    DiscountGroup(6) = DiscountGroup(6) + dtTable.Rows(r).Item("OtherPercentDiscount")
                 End If
 
                 If Not IsDBNull(dtTable.Rows(r).Item("EachProductOtherDiscount")) Then
                     Total1 = Total1 + dtTable.Rows(r).Item("EachProductOtherDiscount")
-                    PayTypeSummation(6) = PayTypeSummation(6) + dtTable.Rows(r).Item("EachProductOtherDiscount")
+                    DiscountGroup(6) = DiscountGroup(6) + dtTable.Rows(r).Item("EachProductOtherDiscount")
                 End If
 
                 If Not IsDBNull(dtTable.Rows(r).Item("VoucherDiscount")) Then
                     Total1 = Total1 + dtTable.Rows(r).Item("VoucherDiscount")
-                    PayTypeSummation(5) = PayTypeSummation(5) + dtTable.Rows(r).Item("VoucherDiscount")
+                    DiscountGroup(5) = DiscountGroup(5) + dtTable.Rows(r).Item("VoucherDiscount")
                 End If
 
                 If Not IsDBNull(dtTable.Rows(r).Item("OtherAmountDiscount")) Then
                     Total1 = Total1 + dtTable.Rows(r).Item("OtherAmountDiscount")
-                    PayTypeSummation(6) = PayTypeSummation(6) + dtTable.Rows(r).Item("OtherAmountDiscount")
+                    DiscountGroup(6) = DiscountGroup(6) + dtTable.Rows(r).Item("OtherAmountDiscount")
                 End If
 
                 If Not IsDBNull(dtTable.Rows(r).Item("PricePromotionDiscount")) Then
                     Total1 = Total1 + dtTable.Rows(r).Item("PricePromotionDiscount")
-                    PayTypeSummation(1) = PayTypeSummation(1) + dtTable.Rows(r).Item("PricePromotionDiscount")
+                    DiscountGroup(1) = DiscountGroup(1) + dtTable.Rows(r).Item("PricePromotionDiscount")
                 End If
 
                 If Not IsDBNull(dtTable.Rows(r).Item("RetailPrice")) And Not IsDBNull(dtTable.Rows(r).Item("Price")) Then
                     Total1 = Total1 + (dtTable.Rows(r).Item("RetailPrice") - dtTable.Rows(r).Item("Price"))
-                    PayTypeSummation(1) = PayTypeSummation(1) + (dtTable.Rows(r).Item("RetailPrice") - dtTable.Rows(r).Item("Price"))
+                    DiscountGroup(1) = DiscountGroup(1) + (dtTable.Rows(r).Item("RetailPrice") - dtTable.Rows(r).Item("Price"))
                 End If
             End If
 
@@ -275,10 +273,10 @@ Partial Public Class StReports
                     ' DocType 35 uses the other-receipt header. Anything else uses the doc type 8
                     ' header, which stays unset if that lookup returned no row.
                     If dtTable.Rows(r).Item("DocType") = 37 Then
-                        If Not IsDBNull(dtTable.Rows(r).Item("DocumentTypeHeader")) Then Header = CType(dtTable.Rows(r).Item("DocumentTypeHeader"), String)
+                        If Not IsDBNull(dtTable.Rows(r).Item("DocumentTypeHeader")) Then Header = dtTable.Rows(r).Item("DocumentTypeHeader")
                     Else
                         If dtPreference.Rows(0).Item("FrontSystemType") = 1 Then
-                            If Not IsDBNull(dtTable.Rows(r).Item("DocumentTypeHeader")) Then Header = CType(dtTable.Rows(r).Item("DocumentTypeHeader"), String)
+                            If Not IsDBNull(dtTable.Rows(r).Item("DocumentTypeHeader")) Then Header = dtTable.Rows(r).Item("DocumentTypeHeader")
                         Else
                             If dtTable.Rows(r).Item("DocType") = 35 Then
                                 Header = OtherREV
@@ -294,13 +292,13 @@ Partial Public Class StReports
                         Data = "-"
 
                     Else
-                        Data = FormatDocNumber.GetReceiptHeader(Header, CType(dtTable.Rows(r).Item("NewReceiptYear"), Integer), CType(dtTable.Rows(r).Item("NewReceiptMonth"), Integer), CType(dtTable.Rows(r).Item("NewReceiptID"), String))
+                        Data = FormatDocNumber.GetReceiptHeader(Header, dtTable.Rows(r).Item("NewReceiptYear"), dtTable.Rows(r).Item("NewReceiptMonth"), dtTable.Rows(r).Item("NewReceiptID"))
                     End If
                     ' FooterText is set or cleared on every receipt row, so nothing carries over
                     ' from the previous row. The FReceipt fields must be filled whenever
                     ' DocTypeHeader is.
                     If Not IsDBNull(dtTable.Rows(r).Item("DocTypeHeader")) Then
-                        FooterText = "<br>" & FormatDocNumber.GetReceiptHeader(CType(dtTable.Rows(r).Item("DocTypeHeader"), String), CType(dtTable.Rows(r).Item("FReceiptYear"), Integer), CType(dtTable.Rows(r).Item("FReceiptMonth"), Integer), CType(dtTable.Rows(r).Item("FReceiptID"), String))
+                        FooterText = "<br>" & FormatDocNumber.GetReceiptHeader(dtTable.Rows(r).Item("DocTypeHeader"), dtTable.Rows(r).Item("FReceiptYear"), dtTable.Rows(r).Item("FReceiptMonth"), dtTable.Rows(r).Item("FReceiptID"))
                     Else
                         FooterText = ""
                     End If
@@ -371,7 +369,7 @@ Partial Public Class StReports
             ' The bill count column appears only in daily mode. The summary row adds its total
             ' under the same condition.
             If DisplayReceipt = False Then
-                TNotDivide = TNotDivide + dtTable.Rows(r).Item("TotalBill")
+                TTotalBill = TTotalBill + dtTable.Rows(r).Item("TotalBill")
                 InputData = InputData.Append("<td align=""right"" class=""" & Color & """>" & Format((dtTable.Rows(r).Item("TotalBill")), "##,##0") & "</td>")
             End If
 
@@ -544,7 +542,7 @@ Partial Public Class StReports
             InputData = InputData.Append("<td align=""right"" class=""smallText"">" & "Summary" & "</td>")
         End If
 
-        If DisplayReceipt = False Then InputData = InputData.Append("<td align=""right"" class=""smallText"">" & Format((TNotDivide), "##,##0") & "</td>")
+        If DisplayReceipt = False Then InputData = InputData.Append("<td align=""right"" class=""smallText"">" & Format((TTotalBill), "##,##0") & "</td>")
         InputData = InputData.Append("<td align=""right"" class=""smallText"">" & Format((TRetailPrice), "##,##0.00") & "</td>")
         InputData = InputData.Append("<td align=""right"" class=""smallText"">" & Format((TDiscount), "##,##0.00") & "</td>")
         If VATtype = "V" Then InputData = InputData.Append("<td align=""right"" class=""smallText"">" & Format((TServiceCharge), "##,##0.00") & "</td>") Else InputData = InputData.Append("<td align=""right"" class=""smallText"">" & Format((TServiceCharge - TServiceChargeVAT), "##,##0.00") & "</td>")
@@ -657,12 +655,11 @@ Partial Public Class StReports
         InputData = InputData.Append("</table>")
 
         ' Bucket 0 carries the total of all discounts counted above, for the summary section.
-        PayTypeSummation(0) = TDiscount
+        DiscountGroup(0) = TDiscount
 
         ' The summary section is appended after the closed table and returned with it.
-        NewDate = SaleReportSummary(RecordSummaryPercent, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, TVAT, TGrandTotal, TNetTotal, PaymentResult, PayByCreditMoney, PayTypeSummation, True, False, objCnn)
+        InputData = InputData.Append(SaleReportSummary(RecordSummaryPercent, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, TVAT, TGrandTotal, TNetTotal, PaymentResult, PayByCreditMoney, DiscountGroup, True, False, objCnn))
 
-        InputData = InputData.Append(NewDate)
         Return InputData.ToString
     End Function
 
