@@ -25,8 +25,8 @@ Partial Public Class StReports
     End Function
 
     Public Function SaleVATReports(ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal LangID As Integer, ByVal ViewOption As Integer, ByVal objCnn As System.Data.Odbc.OdbcConnection) As DataTable
-        Dim strSubArgument As String = "", strSubSQL As String, Ctr1 As Integer, strZero As String, strZeros As String, tmpSQLArgument As String
-        Dim CNBName As String, strTransactionTable As String, strPayDetail As String, objPrefer As New CPreferences, tblProp As DataTable, strGroupBy As String, strTableName As String = "", strSubArgPay As String
+        Dim strSubArgument As String = "", strSubSQL As String, Ctr1 As Integer, strZero As String, tmpSQLArgument As String
+        Dim strTransactionTable As String, objPrefer As New CPreferences, tblProp As DataTable, strGroupBy As String, strSubArgPay As String
         tblProp = objPrefer.PropertyInfo(1, objCnn)
 
         If tblProp.Rows(0).Item("ImportDataToCopyTable") = 1 Then
