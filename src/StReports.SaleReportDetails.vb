@@ -66,7 +66,7 @@ Partial Public Class StReports
         Dim ProductDiscount As Double
         Dim dt As DataTable
         Dim DocHeaderTaxInvoice As String
-        Dim comma1, comma2, comma3 As String
+        Dim PayDetailIDList, ComputerIDList, TransactionIDList As String
         Dim dtt3 As DataTable
         Dim objInsert As String
         Dim PaidByHtml As String
@@ -142,9 +142,9 @@ Partial Public Class StReports
 
         ' Each list starts and ends with a comma, so an ID is searched as ",id,". For example,
         ' ",1," is not found in ",11,12,", so 1 is not mistaken for 11.
-        comma1 = ","
-        comma2 = ","
-        comma3 = ","
+        PayDetailIDList = ","
+        ComputerIDList = ","
+        TransactionIDList = ","
         ' The full tax invoice number is looked up per receipt only when this header exists for
         ' the language.
         dtNew3 = objDB.List("SELECT * FROM DocumentType WHERE DocumentTypeID=11 AND LangID=" & LangID.ToString, objCnn)
@@ -411,9 +411,9 @@ Partial Public Class StReports
                     GrandTotalTransactionAmount = 0
                     TotalOrderAmount = 0
                     TotalTransactionPrice = 0
-                    comma1 = ","
-                    comma2 = ","
-                    comma3 = ","
+                    PayDetailIDList = ","
+                    ComputerIDList = ","
+                    TransactionIDList = ","
                     PaidByHtml = ""
                 End If
 
@@ -660,7 +660,7 @@ Partial Public Class StReports
             PayDetailID = "," & dtTable.Rows(count).Item("PayDetailID").ToString & ","
             ComputerID = "," & dtTable.Rows(count).Item("ComputerID").ToString & ","
             TransactionID = "," & dtTable.Rows(count).Item("TransactionID").ToString & ","
-            If Not (comma1.IndexOf(PayDetailID) = -1) And Not (comma2.IndexOf(ComputerID) = -1) And Not (comma3.IndexOf(TransactionID) = -1) Then
+            If Not (PayDetailIDList.IndexOf(PayDetailID) = -1) And Not (ComputerIDList.IndexOf(ComputerID) = -1) And Not (TransactionIDList.IndexOf(TransactionID) = -1) Then
             Else
 
                 objPaidByCurrent = ""
@@ -683,9 +683,9 @@ Partial Public Class StReports
                 If dtTable.Rows(count).Item("TransactionStatusID") = 2 Then
                     ClassDT = "smallText"
                 End If
-                comma1 = comma1 & dtTable.Rows(count).Item("PayDetailID").ToString & ","
-                comma2 = comma2 & dtTable.Rows(count).Item("ComputerID").ToString & ","
-                comma3 = comma3 & dtTable.Rows(count).Item("TransactionID").ToString & ","
+                PayDetailIDList = PayDetailIDList & dtTable.Rows(count).Item("PayDetailID").ToString & ","
+                ComputerIDList = ComputerIDList & dtTable.Rows(count).Item("ComputerID").ToString & ","
+                TransactionIDList = TransactionIDList & dtTable.Rows(count).Item("TransactionID").ToString & ","
 
                 PaidByHtml = PaidByHtml & "<tr bgColor=""" & BGColorDT & """>"
                 ' The HTML is kept until the receipt's footer is written, because the footer comes
